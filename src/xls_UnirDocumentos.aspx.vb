@@ -1,0 +1,154 @@
+Imports _Comunes
+Imports _Comunes.cUtilCrypto
+Imports _Apunte
+Imports _Apunte.cUtilMisc
+Imports System.Data.SqlClient
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+Imports _Apunte.cUtilDocument
+Imports _Utlxls.cExcel
+Imports _Plantillas
+
+Partial Public Class xls_UnirDocumentos
+    Inherits System.Web.UI.Page
+    Implements System.Web.SessionState.IRequiresSessionState
+
+    Protected PreferenciasDeUsuario As cPreferenciasDeUsuario = Nothing
+
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+
+        Dim variableSession As cComunArea = Session("VariablesGlobales")
+
+        Try
+
+            variableSession.Log("cCom Creada", "traza unir documentos")
+            If Not variableSession Is Nothing Then
+
+                variableSession.Log("reabrir base de datos", "traza unir documentos")
+
+                variableSession.Reabrir()
+
+                variableSession.Log("ddbb re-abierta", "traza unir documentos")
+
+                Dim idAgenda = Request.QueryString("idAgenda")
+                Dim nbColId = Request.QueryString("nbColId")
+                Dim nbTablaDocs = Request.QueryString("nbTablaDocs")
+                Dim nbColBinario = Request.QueryString("nbColBinario")
+                Dim nbColGrupoDocs = Request.QueryString("nbColGrupoDocs")
+                Dim idGrupoDocs = Request.QueryString("idGrupoDocs")
+                Dim ordenDocs = Request.QueryString("ordenDocs")
+                Dim nbTablaSalida = Request.QueryString("nbTablaSalida")
+                Dim esPDF = Request.QueryString("PDF")
+                Dim nbColGuardarDocFinal = Request.QueryString("nbColGuardarDocFinal")
+                Dim idFilaDocFinal = Request.QueryString("idFilaDocFinal")
+                Dim nbDocSalida = Request.QueryString("nbDocSalida")
+                Dim cselect As String
+                variableSession.Log("hacer cselect", "traza unir documentos")
+
+                cselect = "SELECT " & nbColBinario & ",DOCUMENTO " _
+                            & " FROM " & nbTablaDocs _
+                            & " INNER JOIN [_USB_CATDOCUMENTOS] ON [_USB_CATDOCUMENTOS].ID = WF_PROCESO_69_DOCUMENTOS.TIPODOCUMENTO" _
+                            & " WHERE " & nbColId & " = " & idAgenda _
+                            & " AND " & nbColGrupoDocs & " = " & idGrupoDocs _
+                            & " AND DOCUMENTO IS NOT NULL" _
+                            & " ORDER BY " & ordenDocs
+
+                variableSession.Log("cselect realizada : " & cselect, "traza unir documentos")
+
+
+                Dim Salida = Request.QueryString("Salida")
+
+                variableSession.Log("va ejecutar la cSelect", "traza unir documentos")
+
+                Dim cs As New cSelect_(variableSession.BaseDatos, cselect)
+
+                variableSession.Log("cSelect hecha", "traza unir documentos")
+
+                Dim pdfADevolver() As Byte
+                Dim cos(cs.Count)() As Byte
+
+                Dim i As Integer
+
+                Dim docs As New cPlantillas.cPlantilla(variableSession)
+
+                Dim tmpPath = cUtilMisc.GetPhysycalTmpPath(variableSession, Request.PhysicalApplicationPath)
+
+                Dim tipoFichero As String
+                If esPDF = "1" Then
+                    tipoFichero = "pdf"
+                Else
+                    tipoFichero = "doc"
+                End If
+
+                i = 0
+                Dim extension As String
+                Do While Not cs.EOF
+
+
+                    extension = cs.Campo(1).Substring(cs.Campo(1).LastIndexOf(".") + 1, cs.Campo(1).Length - cs.Campo(1).LastIndexOf(".") - 1)
+                    extension = extension.ToLower
+                    If extension = "doc" Or extension = "docx" Then
+
+                        cos(i) = cs.Campo(0)
+
+                    End If
+
+                    cs.MoveNext()
+                    i += 1
+                Loop
+
+                pdfADevolver = docs.UnirDocumentos(cos, esPDF, tmpPath, nbDocSalida, Salida, variableSession, Session.SessionID.ToString)
+
+                variableSession.Log("documento unido con tamaño: " & pdfADevolver.Length.ToString, "traza unir documentos")
+
+                If Not pdfADevolver Is Nothing Then
+
+                    Dim nbColCortado As String
+
+                    variableSession.Log("documento unido", "traza unir documentos")
+                    If Salida = "0" Then
+
+                        variableSession.Log("salida 0 va actualizar con el documento unido", "traza unir documentos")
+
+                        nbColGuardarDocFinal = nbColGuardarDocFinal.ToUpper
+
+                        nbColCortado = nbColGuardarDocFinal.Replace("DATOS", String.Empty)
+
+                        Dim cn As New SqlClient.SqlConnection(variableSession.BaseDatos.ConnectionString.ToString)
+
+                        Dim cadenaSql As String = "UPDATE " & nbTablaSalida & " SET " & nbColCortado & " = @DOCUMENTO ," & nbColGuardarDocFinal & " = @DOCUMENTODATOS WHERE ID = @IDDOC"
+                        Dim command As SqlCommand = New SqlCommand(cadenaSql, cn)
+
+                        command.Parameters.Add("@DOCUMENTO", SqlDbType.VarChar).Value = nbDocSalida & "." & tipoFichero
+                        command.Parameters.Add("@DOCUMENTODATOS", SqlDbType.Image, pdfADevolver.Length).Value = pdfADevolver
+                        command.Parameters.Add("@IDDOC", SqlDbType.Int).Value = idFilaDocFinal
+
+                        cn.Open()
+
+                        command.ExecuteNonQuery()
+
+                        variableSession.Log("update realizado", "traza unir documentos")
+
+                        cn.Close()
+
+                    Else
+
+                        cUtilMisc.OpenFile(Me, tmpPath & nbDocSalida & "." & tipoFichero, nbDocSalida & "." & tipoFichero)
+
+                    End If
+
+                End If
+
+
+            Else
+                variableSession.Log("cCom es nothing", "trzaza unir documentos")
+            End If
+        Catch ex As Exception
+            variableSession.Log("Problema Uniendo: " & ex.Message, "traza unir documentos")
+        End Try
+
+
+    End Sub
+
+
+End Class
