@@ -43,7 +43,7 @@ Partial Class WFSGExcel
         Response.Clear()
         Response.Buffer = True
         Response.ContentType = "application/vnd.ms-excel"
-        Response.Charset = "U"
+        Response.Charset = "UTF-8"
         Response.ContentEncoding = System.Text.Encoding.Default
         Response.AddHeader("Content-Disposition", "attachment;filename=Selector.xls")
 
