@@ -54,7 +54,7 @@ Namespace _Apunte
             For Each dr As DataRow In Sel.Tabla.Rows
                 Dim f As New List(Of Object)
                 For Each c As cCatalogProcesoCampo In Campo.FomularioParaColumnas.CamposFormulario
-                    f.Add(IIf(Sel.Tabla.Columns.Contains(c.ColumnName), dr(c.ColumnName), DBNull.Value))
+                    f.Add(If(Sel.Tabla.Columns.Contains(c.ColumnName), dr(c.ColumnName), DBNull.Value))
                 Next
                 l.Add(f.ToArray())
             Next

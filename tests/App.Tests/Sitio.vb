@@ -40,10 +40,11 @@ Public Module Sitio
         Return Pedir(Ruta).Content.ReadAsStringAsync().Result
     End Function
 
-    ''' <summary>The file name that the answer is sent as; Nothing when it is no download.</summary>
+    ''' <summary>The file name (UTF-8) that the answer is sent as; Nothing when it is no download.</summary>
     Public Function Fichero(ByVal r As HttpResponseMessage) As String
         If r.Content.Headers.ContentDisposition Is Nothing Then Return Nothing
-        Return r.Content.Headers.ContentDisposition.FileName.Trim(""""c)
+        Dim nombre As String = r.Content.Headers.ContentDisposition.FileName.Trim(""""c)
+        Return Text.Encoding.UTF8.GetString(Text.Encoding.GetEncoding(28591).GetBytes(nombre))
     End Function
 
     Public Function Q(ByVal s As String) As String
