@@ -8,7 +8,6 @@ Namespace _Apunte
     ''' </summary>
     Public Class cControlCampoformulario2Excel
 
-        Private ReadOnly pPagina As Page
         Private ReadOnly pSql As String
         Public Property CampoFormulario As cCatalogProcesoCampo_Formulario
         Public NombreCampoDatos As String
@@ -18,7 +17,6 @@ Namespace _Apunte
         Public Sel As cSelect_
 
         Public Sub New(ByVal Pagina As Page, ByVal Sql As String)
-            pPagina = Pagina
             pSql = Sql
         End Sub
 

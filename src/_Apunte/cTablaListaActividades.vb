@@ -9,7 +9,6 @@ Namespace _Apunte
     Public Class cTablaListaActividades
 
         Private ReadOnly pCom As cComunArea
-        Private ReadOnly pPagina As Page
         Public Id As String
         Public SqlSelect As String
         Public SqlWhere As String
@@ -27,7 +26,6 @@ Namespace _Apunte
 
         Public Sub New(ByVal cCom As cComunArea, ByVal Pagina As Page)
             pCom = cCom
-            pPagina = Pagina
         End Sub
 
         Public ReadOnly Property Sql() As String
