@@ -45,13 +45,19 @@ Namespace _Apunte
             End If
             If IsNumeric(pInfo.UltimaColumna) AndAlso columnas.Count > CInt(pInfo.UltimaColumna) Then columnas.RemoveRange(CInt(pInfo.UltimaColumna), columnas.Count - CInt(pInfo.UltimaColumna))
 
+            Dim parametros As New List(Of String)
+            For Each c As Integer In columnas
+                parametros.Add("@" & cabecera.GetCell(c).ToString().Trim().Replace(" ", "_"))
+            Next
+
             Dim importadas As Integer = 0
             Dim vacias As Integer = 0
             For r As Integer = pInfo.ComenzarPorFila - 1 To hoja.LastRowNum
                 If pInfo.NumFilas > 0 AndAlso importadas >= pInfo.NumFilas Then Exit For
+                Dim fila As IRow = hoja.GetRow(r)
                 Dim valores As New List(Of Object)
                 For Each c As Integer In columnas
-                    valores.Add(Valor(If(hoja.GetRow(r) Is Nothing, Nothing, hoja.GetRow(r).GetCell(c))))
+                    valores.Add(Valor(If(fila Is Nothing, Nothing, fila.GetCell(c))))
                 Next
                 If valores.TrueForAll(Function(v As Object) IsDBNull(v)) Then
                     vacias += 1
@@ -63,7 +69,7 @@ Namespace _Apunte
                     cmd.CommandType = CommandType.StoredProcedure
                     cmd.Parameters.AddWithValue("@IDIMPORTAR", pInfo.IdRegistroImportarDatos)
                     For i As Integer = 0 To columnas.Count - 1
-                        cmd.Parameters.AddWithValue("@" & cabecera.GetCell(columnas(i)).ToString().Trim().Replace(" ", "_"), valores(i))
+                        cmd.Parameters.AddWithValue(parametros(i), valores(i))
                     Next
                     cmd.ExecuteNonQuery()
                 End Using
