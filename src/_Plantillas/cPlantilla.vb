@@ -7,7 +7,8 @@ Namespace _Plantillas.cPlantillas
 
     ''' <summary>
     ''' Templates filled with a form's record: each [FIELD] is replaced by that field's value. Word
-    ''' documents go through NPOI's XWPF, PDF through LibreOffice.
+    ''' documents go through NPOI's XWPF (Word 97-2003 ones made .docx by LibreOffice first), PDF through
+    ''' LibreOffice.
     ''' </summary>
     Public Class cPlantilla
 
@@ -67,10 +68,7 @@ Namespace _Plantillas.cPlantillas
         ''' <summary>Fills a Word template; the result is Ruta.FORMAT, and Ruta.PDF when the page asks for PDF.</summary>
         Public Function buscarReemplazarDOCUMENTOSWORD(ByVal cCom As cComunArea, ByVal Ruta As String, ByVal IdRegistro As String, ByRef Mensaje As String) As Boolean
             Try
-                Dim doc As XWPFDocument
-                Using fs As IO.FileStream = IO.File.OpenRead(Ruta)
-                    doc = New XWPFDocument(fs)
-                End Using
+                Dim doc As XWPFDocument = AbrirWord(IO.File.ReadAllBytes(Ruta), Ruta)
                 Dim parrafos As New List(Of XWPFParagraph)(doc.Paragraphs)
                 For Each t As XWPFTable In doc.Tables
                     For Each fila As XWPFTableRow In t.Rows
@@ -91,7 +89,7 @@ Namespace _Plantillas.cPlantillas
                 Using fs As IO.FileStream = IO.File.Create(salida)
                     doc.Write(fs)
                 End Using
-                If HttpContext.Current.Request.QueryString("PDF") = "1" Then ConvertirAPdf(salida, Ruta & ".PDF")
+                If HttpContext.Current.Request.QueryString("PDF") = "1" Then Convertir(salida, Ruta & ".PDF", "pdf")
                 Return True
             Catch ex As Exception
                 Mensaje = ex.Message
@@ -105,9 +103,10 @@ Namespace _Plantillas.cPlantillas
         ''' </summary>
         Public Function UnirDocumentos(ByVal Documentos As Byte()(), ByVal PDF As String, ByVal RutaTmp As String, ByVal Nombre As String, ByVal Salida As String, ByVal cCom As cComunArea, ByVal IdSesion As String) As Byte()
             Dim final As XWPFDocument = Nothing
-            For Each d As Byte() In Documentos
+            For i As Integer = 0 To Documentos.Length - 1
+                Dim d As Byte() = Documentos(i)
                 If d Is Nothing OrElse d.Length = 0 Then Continue For
-                Dim doc As New XWPFDocument(New IO.MemoryStream(d))
+                Dim doc As XWPFDocument = AbrirWord(d, RutaTmp & IdSesion & "-" & i & ".doc")
                 If final Is Nothing Then
                     final = doc
                     Continue For
@@ -121,7 +120,7 @@ Namespace _Plantillas.cPlantillas
                 final.Write(fs)
             End Using
             If PDF = "1" Then
-                ConvertirAPdf(ruta, RutaTmp & Nombre & ".pdf")
+                Convertir(ruta, RutaTmp & Nombre & ".pdf", "pdf")
                 ruta = RutaTmp & Nombre & ".pdf"
             End If
             Return ConvertirFicheroEnRutaTemporalEnBinario(ruta, cCom)
@@ -131,15 +130,28 @@ Namespace _Plantillas.cPlantillas
             Return IO.File.ReadAllBytes(Ruta)
         End Function
 
-        ' LibreOffice writes <name without extension>.pdf beside the document; it is moved to Destino.
-        Private Shared Sub ConvertirAPdf(ByVal Documento As String, ByVal Destino As String)
+        ' XWPF reads only OOXML, a zip that starts with "PK": anything else (Word 97-2003) is written to
+        ' Ruta and turned into .docx by LibreOffice first, with the filter of Word 2007, whose paragraph
+        ' alignments XWPF knows (the default docx filter writes "start").
+        Private Shared Function AbrirWord(ByVal Datos As Byte(), ByVal Ruta As String) As XWPFDocument
+            If Datos.Length < 2 OrElse Datos(0) <> AscW("P"c) OrElse Datos(1) <> AscW("K"c) Then
+                IO.File.WriteAllBytes(Ruta, Datos)
+                Convertir(Ruta, Ruta & ".docx", "docx:MS Word 2007 XML")
+                Datos = IO.File.ReadAllBytes(Ruta & ".docx")
+            End If
+            Return New XWPFDocument(New IO.MemoryStream(Datos))
+        End Function
+
+        ' Formato is LibreOffice's target, extension[:filter]. It writes <name without extension>.<extension>
+        ' beside the document; that is moved to Destino.
+        Private Shared Sub Convertir(ByVal Documento As String, ByVal Destino As String, ByVal Formato As String)
             Dim carpeta As String = IO.Path.GetDirectoryName(Documento)
-            Dim pi As New Diagnostics.ProcessStartInfo("soffice", "-env:UserInstallation=file://" & carpeta & "/libreoffice --headless --convert-to pdf --outdir """ & carpeta & """ """ & Documento & """")
+            Dim pi As New Diagnostics.ProcessStartInfo("soffice", "-env:UserInstallation=file://" & carpeta & "/libreoffice --headless --convert-to """ & Formato & """ --outdir """ & carpeta & """ """ & Documento & """")
             pi.UseShellExecute = False
             Using p As Diagnostics.Process = Diagnostics.Process.Start(pi)
                 p.WaitForExit()
             End Using
-            Dim generado As String = IO.Path.Combine(carpeta, IO.Path.GetFileNameWithoutExtension(Documento) & ".pdf")
+            Dim generado As String = IO.Path.Combine(carpeta, IO.Path.GetFileNameWithoutExtension(Documento) & "." & Formato.Split(":"c)(0))
             If generado <> Destino Then
                 IO.File.Delete(Destino)
                 IO.File.Move(generado, Destino)

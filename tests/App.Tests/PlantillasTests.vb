@@ -52,8 +52,8 @@ Public Class PlantillasTests
         Valor("DELETE FROM [_USB_CATDOCUMENTOS]")
         Valor("INSERT INTO [_USB_CATDOCUMENTOS] ([ID], [NOMBRE]) VALUES (1, 'Anexo')")
         Valor("INSERT INTO [WF_PROCESO_69_DOCUMENTOS] ([IDAGENDA], [GRUPO], [ORDEN], [TIPODOCUMENTO], [DOCUMENTO], [DOCUMENTODATOS]) VALUES " &
-              "(3, 1, 2, 1, 'b.DOCX', @B), (3, 1, 1, 1, 'a.docx', @A), (3, 1, 3, 1, 'nota.txt', @T), (3, 2, 4, 1, 'otro.docx', @O)",
-              "@A", Docx("primero"), "@B", Docx("segundo"), "@T", New Byte() {65}, "@O", Docx("otro grupo"))
+              "(3, 1, 2, 1, 'b.DOCX', @B), (3, 1, 1, 1, 'a.doc', @A), (3, 1, 3, 1, 'nota.txt', @T), (3, 2, 4, 1, 'otro.docx', @O)",
+              "@A", Doc97(Docx("primero")), "@B", Docx("segundo"), "@T", New Byte() {65}, "@O", Docx("otro grupo"))
         Dim r = Pedir("Inicio.aspx?ir=xls_UnirDocumentos.aspx&idAgenda=3&nbColId=IDAGENDA&nbTablaDocs=WF_PROCESO_69_DOCUMENTOS&nbColBinario=DOCUMENTODATOS" &
                       "&nbColGrupoDocs=GRUPO&idGrupoDocs=1&ordenDocs=ORDEN&nbDocSalida=Unido")
         Assert.Equal("Unido.doc", Fichero(r))

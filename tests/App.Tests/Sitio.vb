@@ -71,6 +71,15 @@ Public Module Sitio
         Return ms.ToArray()
     End Function
 
+    ''' <summary>The document in the Word 97-2003 format, made by LibreOffice.</summary>
+    Public Function Doc97(ByVal Datos As Byte()) As Byte()
+        Dim carpeta As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(carpeta)
+        File.WriteAllBytes(Path.Combine(carpeta, "d.docx"), Datos)
+        Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("soffice", "-env:UserInstallation=file://" & carpeta & "/libreoffice --headless --convert-to doc --outdir " & carpeta & " " & carpeta & "/d.docx") With {.UseShellExecute = False}).WaitForExit()
+        Return File.ReadAllBytes(Path.Combine(carpeta, "d.doc"))
+    End Function
+
     Public Function TextoDocx(ByVal Datos As Byte()) As String
         Return String.Join(vbLf, New XWPFDocument(New MemoryStream(Datos)).Paragraphs.Select(Function(p) p.Text))
     End Function
