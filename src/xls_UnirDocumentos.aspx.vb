@@ -21,7 +21,7 @@ Partial Public Class xls_UnirDocumentos
 
         Try
 
-            variableSession.Log("cCom Creada", "traza unir documentos")
+            If Not variableSession Is Nothing Then variableSession.Log("cCom Creada", "traza unir documentos")
             If Not variableSession Is Nothing Then
 
                 variableSession.Log("reabrir base de datos", "traza unir documentos")
@@ -45,13 +45,13 @@ Partial Public Class xls_UnirDocumentos
                 Dim cselect As String
                 variableSession.Log("hacer cselect", "traza unir documentos")
 
-                cselect = "SELECT " & nbColBinario & ",DOCUMENTO " _
-                            & " FROM " & nbTablaDocs _
-                            & " INNER JOIN [_USB_CATDOCUMENTOS] ON [_USB_CATDOCUMENTOS].ID = WF_PROCESO_69_DOCUMENTOS.TIPODOCUMENTO" _
-                            & " WHERE " & nbColId & " = " & idAgenda _
-                            & " AND " & nbColGrupoDocs & " = " & idGrupoDocs _
+                cselect = "SELECT " & xls_WFPlantilla.IdentificadorSeguro(nbColBinario) & ",DOCUMENTO " _
+                            & " FROM " & xls_WFPlantilla.IdentificadorSeguro(nbTablaDocs) _
+                            & " INNER JOIN [_USB_CATDOCUMENTOS] ON [_USB_CATDOCUMENTOS].ID = " & xls_WFPlantilla.IdentificadorSeguro(nbTablaDocs) & ".TIPODOCUMENTO" _
+                            & " WHERE " & xls_WFPlantilla.IdentificadorSeguro(nbColId) & " = @IDAGENDA" _
+                            & " AND " & xls_WFPlantilla.IdentificadorSeguro(nbColGrupoDocs) & " = @IDGRUPODOCS" _
                             & " AND DOCUMENTO IS NOT NULL" _
-                            & " ORDER BY " & ordenDocs
+                            & " ORDER BY " & xls_WFPlantilla.IdentificadorSeguro(ordenDocs)
 
                 variableSession.Log("cselect realizada : " & cselect, "traza unir documentos")
 
@@ -60,7 +60,7 @@ Partial Public Class xls_UnirDocumentos
 
                 variableSession.Log("va ejecutar la cSelect", "traza unir documentos")
 
-                Dim cs As New cSelect_(variableSession.BaseDatos, cselect)
+                Dim cs As New cSelect_(variableSession.BaseDatos, cselect, "@IDAGENDA", idAgenda, "@IDGRUPODOCS", idGrupoDocs)
 
                 variableSession.Log("cSelect hecha", "traza unir documentos")
 
@@ -99,7 +99,7 @@ Partial Public Class xls_UnirDocumentos
 
                 pdfADevolver = docs.UnirDocumentos(cos, esPDF, tmpPath, nbDocSalida, Salida, variableSession, Session.SessionID.ToString)
 
-                variableSession.Log("documento unido con tamaño: " & pdfADevolver.Length.ToString, "traza unir documentos")
+                variableSession.Log("documento unido con tamaño: " & pdfADevolver?.Length.ToString, "traza unir documentos")
 
                 If Not pdfADevolver Is Nothing Then
 
@@ -114,22 +114,23 @@ Partial Public Class xls_UnirDocumentos
 
                         nbColCortado = nbColGuardarDocFinal.Replace("DATOS", String.Empty)
 
-                        Dim cn As New SqlClient.SqlConnection(variableSession.BaseDatos.ConnectionString.ToString)
+                        Using cn As New SqlClient.SqlConnection(variableSession.BaseDatos.ConnectionString.ToString)
 
-                        Dim cadenaSql As String = "UPDATE " & nbTablaSalida & " SET " & nbColCortado & " = @DOCUMENTO ," & nbColGuardarDocFinal & " = @DOCUMENTODATOS WHERE ID = @IDDOC"
-                        Dim command As SqlCommand = New SqlCommand(cadenaSql, cn)
+                            Dim cadenaSql As String = "UPDATE " & xls_WFPlantilla.IdentificadorSeguro(nbTablaSalida) & " SET " & xls_WFPlantilla.IdentificadorSeguro(nbColCortado) & " = @DOCUMENTO ," & xls_WFPlantilla.IdentificadorSeguro(nbColGuardarDocFinal) & " = @DOCUMENTODATOS WHERE ID = @IDDOC"
+                            Dim command As SqlCommand = New SqlCommand(cadenaSql, cn)
 
-                        command.Parameters.Add("@DOCUMENTO", SqlDbType.VarChar).Value = nbDocSalida & "." & tipoFichero
-                        command.Parameters.Add("@DOCUMENTODATOS", SqlDbType.Image, pdfADevolver.Length).Value = pdfADevolver
-                        command.Parameters.Add("@IDDOC", SqlDbType.Int).Value = idFilaDocFinal
+                            command.Parameters.Add("@DOCUMENTO", SqlDbType.VarChar).Value = nbDocSalida & "." & tipoFichero
+                            command.Parameters.Add("@DOCUMENTODATOS", SqlDbType.Image, pdfADevolver.Length).Value = pdfADevolver
+                            command.Parameters.Add("@IDDOC", SqlDbType.Int).Value = idFilaDocFinal
 
-                        cn.Open()
+                            cn.Open()
 
-                        command.ExecuteNonQuery()
+                            command.ExecuteNonQuery()
 
-                        variableSession.Log("update realizado", "traza unir documentos")
+                            variableSession.Log("update realizado", "traza unir documentos")
 
-                        cn.Close()
+                            cn.Close()
+                        End Using
 
                     Else
 
@@ -141,10 +142,12 @@ Partial Public Class xls_UnirDocumentos
 
 
             Else
-                variableSession.Log("cCom es nothing", "trzaza unir documentos")
+                Throw New Exception("cCom es nothing")
             End If
         Catch ex As Exception
-            variableSession.Log("Problema Uniendo: " & ex.Message, "traza unir documentos")
+            If Not variableSession Is Nothing Then variableSession.Log("Problema Uniendo: " & ex.Message, "traza unir documentos")
+            Response.StatusCode = 500
+            cUtilMisc.MensajeRedirect("Problema Uniendo: " & ex.Message, Response, Session, "xls_UnirDocumentos")
         End Try
 
 

@@ -96,18 +96,20 @@ Partial Class xls_WFPlantilla
                 If formatoPlantilla = "TXT" Or formatoPlantilla.Contains("HTM") Then
                     If plantillasCabecera.buscarReemplazarFICHEROPLANO(pathFicherosTemporales & nombreficheroDOCUMENTO, idRegistroForm, mensaje2) Then
 
-                        If Salida = 0 And Salida <> vbNullString Then ''caso directo a la ddbb
+                        If Salida = "0" And Salida <> vbNullString Then ''caso directo a la ddbb
                             Dim documento1 As Byte() = plantillasCabecera.ConvertirFicheroEnRutaTemporalEnBinario(pathFicherosTemporales & nombreficheroDOCUMENTO & "." & formatoPlantilla, cCom)
 
-                            Dim conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
-                            Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " (Documento," & IdentificadorSeguro(nbColDatosSalida) & ") " & " values (@documento, @documentodatos)", conn1)
-                            With cmd1
+                            Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                                Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET Documento = @documento, " & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
+                                With cmd1
 
-                                .Parameters.Add("@documento", SqlDbType.VarChar).Value = nbDocSalida & "." & formatoPlantilla
-                                .Parameters.Add("@documentodatos", SqlDbType.Image, documento1.Length).Value = documento1
-                                conn1.Open() : cmd1.ExecuteNonQuery() : conn1.Close()
+                                    .Parameters.Add("@documento", SqlDbType.VarChar).Value = nbDocSalida & "." & formatoPlantilla
+                                    .Parameters.Add("@documentodatos", SqlDbType.Image, documento1.Length).Value = documento1
+                                    .Parameters.Add("@iddoc", SqlDbType.Int).Value = idDoc
+                                    conn1.Open() : cmd1.ExecuteNonQuery() : conn1.Close()
 
-                            End With
+                                End With
+                            End Using
                         Else
                             cUtilMisc.OpenFile(Me, pathFicherosTemporales & nombreficheroDOCUMENTO & "." & formatoPlantilla, nbDocSalida & "." & formatoPlantilla)
 
@@ -133,16 +135,17 @@ Partial Class xls_WFPlantilla
 
                                 Dim camposinDatos As String = nbColDatosSalida.Replace("DATOS", String.Empty)
 
-                                Dim conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
-                                Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET " & IdentificadorSeguro(camposinDatos) & " = @documento ," & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
-                                With cmd1
+                                Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                                    Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET " & IdentificadorSeguro(camposinDatos) & " = @documento ," & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
+                                    With cmd1
 
-                                    .Parameters.Add("@documento", SqlDbType.VarChar).Value = nbDocSalida & "." & formatoPlantilla
-                                    .Parameters.Add("@documentodatos", SqlDbType.Image, documento.Length).Value = documento
-                                    .Parameters.Add("@iddoc", SqlDbType.Int).Value = idDoc
-                                    conn1.Open() : cmd1.ExecuteNonQuery() : conn1.Close()
+                                        .Parameters.Add("@documento", SqlDbType.VarChar).Value = nbDocSalida & "." & formatoPlantilla
+                                        .Parameters.Add("@documentodatos", SqlDbType.Image, documento.Length).Value = documento
+                                        .Parameters.Add("@iddoc", SqlDbType.Int).Value = idDoc
+                                        conn1.Open() : cmd1.ExecuteNonQuery() : conn1.Close()
 
-                                End With
+                                    End With
+                                End Using
                             Else
                                 If Salida = vbNullString Or Salida = "1" Then ''caso anexo documento
 
@@ -244,18 +247,20 @@ Partial Class xls_WFPlantilla
                 If formatoPlantilla = "TXT" Or formatoPlantilla.Contains("HTM") Then
                     If plantillasCabecera.buscarReemplazarFICHEROPLANO(pathFicherosTemporales & nombreficheroDOCUMENTO, idRegistroForm, mensaje2) Then
 
-                        If Salida = 0 And Salida <> vbNullString Then ''caso directo a la ddbb
+                        If Salida = "0" And Salida <> vbNullString Then ''caso directo a la ddbb
                             Dim documento1 As Byte() = plantillasCabecera.ConvertirFicheroEnRutaTemporalEnBinario(pathFicherosTemporales & nombreficheroDOCUMENTO & "." & formatoPlantilla, cCom)
 
-                            Dim conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
-                            Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " (Documento," & IdentificadorSeguro(nbColDatosSalida) & ") " & " values (@documento, @documentodatos)", conn1)
-                            With cmd1
+                            Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                                Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET Documento = @documento, " & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
+                                With cmd1
 
-                                .Parameters.Add("@documento", SqlDbType.VarChar).Value = nbDocSalida & "." & formatoPlantilla
-                                .Parameters.Add("@documentodatos", SqlDbType.Image, documento1.Length).Value = documento1
-                                conn1.Open() : cmd1.ExecuteNonQuery() : conn1.Close()
+                                    .Parameters.Add("@documento", SqlDbType.VarChar).Value = nbDocSalida & "." & formatoPlantilla
+                                    .Parameters.Add("@documentodatos", SqlDbType.Image, documento1.Length).Value = documento1
+                                    .Parameters.Add("@iddoc", SqlDbType.Int).Value = idDoc
+                                    conn1.Open() : cmd1.ExecuteNonQuery() : conn1.Close()
 
-                            End With
+                                End With
+                            End Using
                         Else
 
                             cUtilMisc.OpenFile(Me, pathFicherosTemporales & nombreficheroDOCUMENTO & "." & formatoPlantilla, nbDocSalida & "." & formatoPlantilla)
@@ -282,16 +287,17 @@ Partial Class xls_WFPlantilla
 
                                 Dim camposinDatos As String = nbColDatosSalida.Replace("DATOS", String.Empty)
 
-                                Dim conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
-                                Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET " & IdentificadorSeguro(camposinDatos) & " = @documento ," & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
-                                With cmd1
+                                Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                                    Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET " & IdentificadorSeguro(camposinDatos) & " = @documento ," & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
+                                    With cmd1
 
-                                    .Parameters.Add("@documento", SqlDbType.VarChar).Value = nbDocSalida & "." & formatoPlantilla
-                                    .Parameters.Add("@documentodatos", SqlDbType.Image, documento.Length).Value = documento
-                                    .Parameters.Add("@iddoc", SqlDbType.Int).Value = idDoc
-                                    conn1.Open() : cmd1.ExecuteNonQuery() : conn1.Close()
+                                        .Parameters.Add("@documento", SqlDbType.VarChar).Value = nbDocSalida & "." & formatoPlantilla
+                                        .Parameters.Add("@documentodatos", SqlDbType.Image, documento.Length).Value = documento
+                                        .Parameters.Add("@iddoc", SqlDbType.Int).Value = idDoc
+                                        conn1.Open() : cmd1.ExecuteNonQuery() : conn1.Close()
 
-                                End With
+                                    End With
+                                End Using
                             Else
                                 If Salida = vbNullString Or Salida = "1" Then ''caso anexo documento
 
@@ -307,6 +313,7 @@ Partial Class xls_WFPlantilla
                     Catch ex As Exception
                         Me.mensaje.InnerText = "Error " & ex.ToString
                         cCom.Log(ex.Message, "traza plantilla", "", "")
+                        Return False
 
                     End Try
 
@@ -317,6 +324,7 @@ Partial Class xls_WFPlantilla
 
             cCom.Log(ex1.Message, "traza plantilla", "", "")
             Me.mensaje.InnerText = ex1.Message
+            Return False
 
         End Try
 
@@ -363,7 +371,7 @@ Partial Class xls_WFPlantilla
 
     End Function
 
-    Private Shared Function IdentificadorSeguro(ByVal nombre As String) As String
+    Friend Shared Function IdentificadorSeguro(ByVal nombre As String) As String
         If String.IsNullOrEmpty(nombre) Then Return nombre
         Dim partes() As String = nombre.Split("."c)
         For i As Integer = 0 To partes.Length - 1

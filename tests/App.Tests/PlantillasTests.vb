@@ -12,6 +12,12 @@ Public Class PlantillasTests
         Valor("DELETE FROM [_USB_CATPLANTILLAS]")
         Valor("INSERT INTO [_USB_CATPLANTILLAS] ([ID], [PLANTILLA], [PLANTILLADATOS]) VALUES (1, 'carta.docx', @D), (2, 'carta.txt', @T)",
               "@D", Docx("Estimada [nombre]:", "Su ciudad es [Ciudad]. [Otro] queda."), "@T", Text.Encoding.UTF8.GetBytes("[NOMBRE] vive en [CIUDAD]"))
+        Valor("DELETE FROM [_USB_CATDOCUMENTOS]")
+        Valor("INSERT INTO [_USB_CATDOCUMENTOS] ([ID], [NOMBRE]) VALUES (1, 'Anexo')")
+        ' A table whose name needs brackets, with groups named by text.
+        Valor("DROP TABLE IF EXISTS [DOCS AGENDA]")
+        Valor("CREATE TABLE [DOCS AGENDA] ([ID] INTEGER PRIMARY KEY, [AGENDA] INTEGER, [GRUPO] NVARCHAR(20), [TIPODOCUMENTO] INTEGER, [DOCUMENTO] NVARCHAR(255), [DOCUMENTODATOS] BLOB)")
+        Valor("INSERT INTO [DOCS AGENDA] VALUES (1, 3, 'Anexos', 1, 'c.docx', @C), (2, 3, 'Anexos', 1, NULL, NULL)", "@C", Docx("tercero"))
     End Sub
 
     Private Shared Function Plantilla(ByVal Id As Integer, ByVal Registro As Integer, ByVal Resto As String) As Net.Http.HttpResponseMessage
@@ -40,6 +46,13 @@ Public Class PlantillasTests
     End Sub
 
     <Fact>
+    Public Sub ConSalida0ElTextoSeGuardaEnLaFila()
+        Plantilla(2, 7, "&Salida=0&nbTablaSalida=" & Q("DOCS AGENDA") & "&nbColDatosSalida=DOCUMENTODATOS")
+        Assert.Equal("Carta.TXT", Valor("SELECT [DOCUMENTO] FROM [DOCS AGENDA] WHERE [ID] = 1"))
+        Assert.Equal("Ana Pérez vive en Soria", Text.Encoding.UTF8.GetString(Valor("SELECT [DOCUMENTODATOS] FROM [DOCS AGENDA] WHERE [ID] = 1")))
+    End Sub
+
+    <Fact>
     Public Sub UnRegistroQueNoEstaSeDiceEnElMensaje()
         Dim r = Plantilla(1, 99, "")
         Assert.Null(Fichero(r))
@@ -49,8 +62,6 @@ Public Class PlantillasTests
     <Fact>
     Public Sub LosDocumentosWordDelGrupoSeUnenEnOrden()
         Valor("DELETE FROM [WF_PROCESO_69_DOCUMENTOS]")
-        Valor("DELETE FROM [_USB_CATDOCUMENTOS]")
-        Valor("INSERT INTO [_USB_CATDOCUMENTOS] ([ID], [NOMBRE]) VALUES (1, 'Anexo')")
         Valor("INSERT INTO [WF_PROCESO_69_DOCUMENTOS] ([IDAGENDA], [GRUPO], [ORDEN], [TIPODOCUMENTO], [DOCUMENTO], [DOCUMENTODATOS]) VALUES " &
               "(3, 1, 2, 1, 'b.DOCX', @B), (3, 1, 1, 1, 'a.doc', @A), (3, 1, 3, 1, 'nota.txt', @T), (3, 2, 4, 1, 'otro.docx', @O)",
               "@A", Doc97(Docx("primero")), "@B", Docx("segundo"), "@T", New Byte() {65}, "@O", Docx("otro grupo"))
@@ -58,6 +69,22 @@ Public Class PlantillasTests
                       "&nbColGrupoDocs=GRUPO&idGrupoDocs=1&ordenDocs=ORDEN&nbDocSalida=Unido")
         Assert.Equal("Unido.doc", Fichero(r))
         Assert.Equal("primero" & vbLf & "segundo", TextoDocx(r.Content.ReadAsByteArrayAsync().Result))
+    End Sub
+
+    <Fact>
+    Public Sub ConSalida0LaUnionSeGuardaEnLaFilaDeLaTablaQueSeNombra()
+        Dim r = Pedir("Inicio.aspx?ir=xls_UnirDocumentos.aspx&idAgenda=3&nbColId=AGENDA&nbTablaDocs=" & Q("DOCS AGENDA") & "&nbColBinario=DOCUMENTODATOS&nbColGrupoDocs=GRUPO" &
+                      "&idGrupoDocs=Anexos&ordenDocs=DOCUMENTO&nbDocSalida=Final&Salida=0&nbTablaSalida=" & Q("DOCS AGENDA") & "&nbColGuardarDocFinal=DOCUMENTODATOS&idFilaDocFinal=2")
+        Assert.Equal(Net.HttpStatusCode.OK, r.StatusCode)
+        Assert.Equal("Final.doc", Valor("SELECT [DOCUMENTO] FROM [DOCS AGENDA] WHERE [ID] = 2"))
+        Assert.Equal("tercero", TextoDocx(Valor("SELECT [DOCUMENTODATOS] FROM [DOCS AGENDA] WHERE [ID] = 2")))
+    End Sub
+
+    <Fact>
+    Public Sub SinSesionLaUnionContestaElError()
+        Dim r = Pedir("xls_UnirDocumentos.aspx?idAgenda=3")
+        Assert.Equal(Net.HttpStatusCode.InternalServerError, r.StatusCode)
+        Assert.Equal("Problema Uniendo: cCom es nothing", r.Content.ReadAsStringAsync().Result)
     End Sub
 
 End Class
