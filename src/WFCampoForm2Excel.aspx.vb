@@ -57,6 +57,7 @@ Partial Public Class WFCampoForm2Excel
 
                 ' CCF is assigned only by CrearTabla, and only when the requested field is a
                 ' sub-form field.
+                If CCF Is Nothing Then Return
                 Dim o As New c2ExcelNPOI(CCF.CampoForm, CCF.Sel)
                 If o.CrearWorkBook(True) Then
                     Dim rutaFich As String = cCom.CrearRutaTmpFile
@@ -139,7 +140,7 @@ Partial Public Class WFCampoForm2Excel
             Return
 
         Catch ex As Exception
-
+            cUtilMisc.LogExcepcionYRedirect(Me, ex, cCom, "Page_Loadcomplete", Me)
         End Try
     End Sub
 

@@ -50,6 +50,10 @@ Public Class ExportarTests
     Public Sub SinDatosOFormularioDesconocidoSeDiceQueFalta()
         Assert.Equal("Faltan datos de la plantilla excel o del formulario", Texto("WFCampoForm2Excel.aspx?form=Pedido&cform=LINEAS"))
         Assert.Equal("Se ha producido un Error al cargar el formulario Nada(5)", Texto("WFCampoForm2Excel.aspx?form=Nada&Id=5&cform=LINEAS"))
+
+        Dim logs As Long = CLng(Valor("SELECT COUNT(*) FROM [_USB_LOG]"))
+        Assert.Contains("NO_EXISTE", Texto("Inicio.aspx?ir=WFCampoForm2Excel.aspx&code=MAL&sql=" & Q("SELECT * FROM [NO_EXISTE]") & "&form=Pedido&Id=5&cform=LINEAS"))
+        Assert.Equal(logs + 1, CLng(Valor("SELECT COUNT(*) FROM [_USB_LOG]")))
     End Sub
 
     <Fact>
