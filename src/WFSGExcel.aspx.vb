@@ -82,6 +82,7 @@ Partial Class WFSGExcel
 
             Else
                 Call cUtilMisc.LogErrorYAlert(Me, miCom.GetWord("¬La búsqueda no ha producido ningún resultado"), miCom, , Page, "MyBody")
+                Return Nothing
             End If
             CSD.Close()
             Return gvControl
