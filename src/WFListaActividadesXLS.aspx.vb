@@ -89,9 +89,9 @@ Public Class WFListaActividadesXLS
                 If pTablaListaActividades_Xls.CrearWorkBook Then
                     Dim aFileName As String = pCom.CrearRutaTmpFile()
                     If pTablaListaActividades_Xls.WriteToFile(aFileName) Then
-                        ' The download name adds ".xlsx" to a name that already holds ".xls", so
-                        ' "Datos" is sent as "Datos.xls.xlsx".
-                        cUtilMisc.OpenFile(Me, aFileName, pNombreFichero & ".xlsx")
+                        ' The download name takes ".xlsx" in place of the name's ".xls", so "Datos" is
+                        ' sent as "Datos.xlsx".
+                        cUtilMisc.OpenFile(Me, aFileName, IO.Path.ChangeExtension(pNombreFichero, ".xlsx"))
                     End If
                 End If
 

@@ -62,7 +62,7 @@ Public Class ExportarTests
                             "&SqlCond=" & Q("[ESTADO] = {{ESTADO_LISTA}}") & "&SqlOrden=NOMBRE"
         Dim cliente As New Net.Http.HttpClient(New Net.Http.HttpClientHandler With {.CookieContainer = New Net.CookieContainer})
         Dim r = cliente.GetAsync(Url & ruta).Result
-        Assert.Equal("Datos.xls.xlsx", Fichero(r))
+        Assert.Equal("Datos.xlsx", Fichero(r))
         Assert.Equal({"ID|NOMBRE", "2|a", "1|b", "4|d"}, Celdas(r.Content.ReadAsByteArrayAsync().Result).Select(Function(f) String.Join("|", f)))
 
         Dim otra = cliente.GetAsync(Url & "WFListaActividadesXLS.aspx?NodeTag=L1").Result
