@@ -26,7 +26,7 @@ Public Class WFListaActividadesXLS
     Protected pIdRep As String = ""
     Protected pNombreFichero As String = ""
 
-    Protected pEsToyEnUnaPaginaDeBusqueda As Boolean = False
+    Protected pEstoyEnUnaPaginaDeBusqueda As Boolean = False
 
     Protected pOrderDirection As String = ""
     Protected pOrderBy As String = ""
@@ -64,7 +64,7 @@ Public Class WFListaActividadesXLS
 
             ' True only when NodeTag starts with this text; an empty NodeTag gives -1 and so
             ' false.
-            pEsToyEnUnaPaginaDeBusqueda = NodeTag.IndexOf("WFListaActividades_Busqueda") = 0
+            pEstoyEnUnaPaginaDeBusqueda = NodeTag.IndexOf("WFListaActividades_Busqueda") = 0
 
             pOrderBy = IIf(Request.QueryString("orderby") Is Nothing, "", CStr(Request.QueryString("orderby")))
             pOrderDirection = IIf(Request.QueryString("orderdirection") Is Nothing, "", CStr(Request.QueryString("orderdirection")))

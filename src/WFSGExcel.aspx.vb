@@ -92,7 +92,7 @@ Partial Class WFSGExcel
         End Try
     End Function
 
-    Public Shared Function EsNumer0(ByVal O As Object) As Boolean
+    Public Shared Function EsNumero(ByVal O As Object) As Boolean
         If O Is Nothing Then Return False
         If TypeOf (O) Is Int32 Then Return True
         If TypeOf (O) Is Int64 Then Return True
@@ -145,7 +145,7 @@ Partial Class WFSGExcel
 
                     Dim O As Object = DR(DC.ColumnName)
                     celda.Text = O.ToString
-                    If EsNumer0(O) = False Then celda.Style("mso-number-format") = "\@;"
+                    If EsNumero(O) = False Then celda.Style("mso-number-format") = "\@;"
 
                     celda.Style("border-style") = "solid"
                     celda.Style("vertical-align") = "top"

@@ -65,7 +65,7 @@ Partial Public Class xls_UnirDocumentos
                 variableSession.Log("cSelect hecha", "traza unir documentos")
 
                 Dim pdfADevolver() As Byte
-                Dim cos(cs.Count)() As Byte
+                Dim documentos(cs.Count)() As Byte
 
                 Dim i As Integer
 
@@ -89,7 +89,7 @@ Partial Public Class xls_UnirDocumentos
                     extension = extension.ToLower
                     If extension = "doc" Or extension = "docx" Then
 
-                        cos(i) = cs.Campo(0)
+                        documentos(i) = cs.Campo(0)
 
                     End If
 
@@ -97,7 +97,7 @@ Partial Public Class xls_UnirDocumentos
                     i += 1
                 Loop
 
-                pdfADevolver = docs.UnirDocumentos(cos, esPDF, tmpPath, nbDocSalida, Salida, variableSession, Session.SessionID.ToString)
+                pdfADevolver = docs.UnirDocumentos(documentos, esPDF, tmpPath, nbDocSalida, Salida, variableSession, Session.SessionID.ToString)
 
                 variableSession.Log("documento unido con tamaño: " & pdfADevolver?.Length.ToString, "traza unir documentos")
 

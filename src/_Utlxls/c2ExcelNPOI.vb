@@ -40,7 +40,7 @@ Namespace _Utlxls
             For Each f As Object() In Filas
                 fila = hoja.CreateRow(hoja.LastRowNum + 1)
                 For i As Integer = 0 To f.Length - 1
-                    If WFSGExcel.EsNumer0(f(i)) Then
+                    If WFSGExcel.EsNumero(f(i)) Then
                         fila.CreateCell(i).SetCellValue(Convert.ToDouble(f(i)))
                     ElseIf Not _Comunes.cUtilCadena.IsNull(f(i)) Then
                         fila.CreateCell(i).SetCellValue(f(i).ToString())
