@@ -174,7 +174,6 @@ Partial Public Class WFCampoForm2Excel
             Dim CampoFormulario As cCatalogProcesoCampo
             Dim CampoFormulario_Formulario As cCatalogProcesoCampo_Formulario
             Dim TituloFormulario As String
-            Dim odi As Integer
             Dim esexpansible As Boolean
             ' The load state is set to structure before the structure is loaded.
             pForm.EstadoDecarga = cCatalogFormulario.eEstadoDeCargaDelFormulario.Estructura
@@ -215,7 +214,6 @@ Partial Public Class WFCampoForm2Excel
                     ' empty.
                     If TypeOf CampoFormulario Is cCatalogProcesoCampo_Formulario Then
                         CampoFormulario_Formulario = CampoFormulario
-                        odi = 0
                         CCF = New cControlCampoformulario2Excel(Me, pSQL)
                         CCF.CampoFormulario = CampoFormulario_Formulario
                         CCF.NombreCampoDatos = CampoFormulario_Formulario.ColumnName

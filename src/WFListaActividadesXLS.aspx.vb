@@ -141,8 +141,6 @@ Public Class WFListaActividadesXLS
     End Sub
 
     Public Sub Carga(ByVal TxtSelect As String, ByVal TxtWhere As String, ByVal TxtOrder As String, ByVal TxtSqlGroup As String, ByVal TxtSqlFromGroup As String, ByVal Nombre As String, ByVal CatalogFormDesigner As String)
-        Dim LegendR As String = ""
-
         'CatalogFormDesigner: este parametro es el que sirve para identificar el tipo de lista que hay que obtener
 
         pTablaListaActividades = New cTablaListaActividades(pCom, Me)
@@ -153,7 +151,7 @@ Public Class WFListaActividadesXLS
         pTablaListaActividades.SqlGroup = TxtSqlGroup
         pTablaListaActividades.SqlFromGroup = TxtSqlFromGroup
         pTablaListaActividades.NombreForm = CatalogFormDesigner
-        pTablaListaActividades.SqlAdicionalcond = LegendR
+        pTablaListaActividades.SqlAdicionalcond = ""
 
         pTablaListaActividades.SqlOrder = TxtOrder
 

@@ -71,8 +71,6 @@ Partial Class WFReport
             End If
 
         Catch ex As Exception
-            Dim MsgEx = ex.Message
-            Dim Msg As String = miCom.GetWord("¬Error al generar el informe") & ":" & vbNewLine & ex.Message
             cUtilMisc.LogExcepcionYAlert(Me, ex, miCom, miCom.GetWord("¬Error al generar el informe"), Me.Page, "MyBody")
         End Try
     End Sub

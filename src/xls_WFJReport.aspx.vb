@@ -113,9 +113,6 @@ Partial Class xls_WFJReport
             Me.Controls.Add(cUtilMisc.fAux_Script(sScript, "jasper"))
 
         Catch ex As Exception
-            Dim p As String = ex.Message
-            Dim mens As String = miCom.GetWord("¬Error al generar el informe", Nothing) & ":" & vbCrLf & ex.Message
-
             cUtilMisc.LogExcepcionYAlert(Me, ex, miCom, miCom.GetWord("¬Error al generar el informe", Nothing), Me.Page, "MyBody")
 
         End Try

@@ -343,7 +343,6 @@ Partial Class xls_WFPlantilla
 
         Dim conn As New SqlConnection
         conn.ConnectionString = Get_CadCon()
-        Dim cmd As New SqlCommand
 
         Dim tabla As cSelect_
         tabla = New cSelect_(cCom.BaseDatos, "SELECT " & IdentificadorSeguro(columnaPlantilla) & " FROM " & IdentificadorSeguro(tablaPlantilla) & " WHERE ID = '" & If(idPlantilla, "").Replace("'", "''") & "'")
@@ -365,9 +364,7 @@ Partial Class xls_WFPlantilla
         Dim pInstanciaDDBB As String = ""
         Dim pIntegrada As Boolean = False
         Dim sMensaje As String = ""
-        Dim ssSql As String = _UtilPactiv.cUtilPactiv.ConexionInicialALaBaseDeDatos(config, pGestor, pInstanciaDDBB, pIntegrada, sMensaje)
-
-        Return ssSql
+        Return _UtilPactiv.cUtilPactiv.ConexionInicialALaBaseDeDatos(config, pGestor, pInstanciaDDBB, pIntegrada, sMensaje)
 
     End Function
 
