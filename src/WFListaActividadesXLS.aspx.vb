@@ -66,8 +66,8 @@ Public Class WFListaActividadesXLS
             ' false.
             pEstoyEnUnaPaginaDeBusqueda = NodeTag.IndexOf("WFListaActividades_Busqueda") = 0
 
-            pOrderBy = IIf(Request.QueryString("orderby") Is Nothing, "", CStr(Request.QueryString("orderby")))
-            pOrderDirection = IIf(Request.QueryString("orderdirection") Is Nothing, "", CStr(Request.QueryString("orderdirection")))
+            pOrderBy = IIf(Request.QueryString("orderby") Is Nothing, "", Request.QueryString("orderby"))
+            pOrderDirection = IIf(Request.QueryString("orderdirection") Is Nothing, "", Request.QueryString("orderdirection"))
 
             pModofuncionamiento = cAuxListaActividades.eModoFuncionamiento.ListaActividadesModoImprimirXLS
 

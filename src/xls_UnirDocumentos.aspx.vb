@@ -97,7 +97,7 @@ Partial Public Class xls_UnirDocumentos
                     i += 1
                 Loop
 
-                pdfADevolver = docs.UnirDocumentos(documentos, esPDF, tmpPath, nbDocSalida, Salida, variableSession, Session.SessionID.ToString)
+                pdfADevolver = docs.UnirDocumentos(documentos, esPDF, tmpPath, nbDocSalida, Salida, variableSession, Session.SessionID)
 
                 variableSession.Log("documento unido con tamaño: " & pdfADevolver?.Length.ToString, "traza unir documentos")
 
@@ -114,7 +114,7 @@ Partial Public Class xls_UnirDocumentos
 
                         nbColCortado = nbColGuardarDocFinal.Replace("DATOS", String.Empty)
 
-                        Using cn As New SqlClient.SqlConnection(variableSession.BaseDatos.ConnectionString.ToString)
+                        Using cn As New SqlClient.SqlConnection(variableSession.BaseDatos.ConnectionString)
 
                             Dim cadenaSql As String = "UPDATE " & xls_WFPlantilla.IdentificadorSeguro(nbTablaSalida) & " SET " & xls_WFPlantilla.IdentificadorSeguro(nbColCortado) & " = @DOCUMENTO ," & xls_WFPlantilla.IdentificadorSeguro(nbColGuardarDocFinal) & " = @DOCUMENTODATOS WHERE ID = @IDDOC"
                             Dim command As SqlCommand = New SqlCommand(cadenaSql, cn)

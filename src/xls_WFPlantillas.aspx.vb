@@ -99,7 +99,7 @@ Partial Class xls_WFPlantilla
                         If Salida = "0" And Salida <> vbNullString Then ''caso directo a la ddbb
                             Dim documento1 As Byte() = plantillasCabecera.ConvertirFicheroEnRutaTemporalEnBinario(pathFicherosTemporales & nombreficheroDOCUMENTO & "." & formatoPlantilla, cCom)
 
-                            Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                            Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString)
                                 Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET Documento = @documento, " & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
                                 With cmd1
 
@@ -135,7 +135,7 @@ Partial Class xls_WFPlantilla
 
                                 Dim camposinDatos As String = nbColDatosSalida.Replace("DATOS", String.Empty)
 
-                                Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                                Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString)
                                     Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET " & IdentificadorSeguro(camposinDatos) & " = @documento ," & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
                                     With cmd1
 
@@ -250,7 +250,7 @@ Partial Class xls_WFPlantilla
                         If Salida = "0" And Salida <> vbNullString Then ''caso directo a la ddbb
                             Dim documento1 As Byte() = plantillasCabecera.ConvertirFicheroEnRutaTemporalEnBinario(pathFicherosTemporales & nombreficheroDOCUMENTO & "." & formatoPlantilla, cCom)
 
-                            Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                            Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString)
                                 Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET Documento = @documento, " & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
                                 With cmd1
 
@@ -287,7 +287,7 @@ Partial Class xls_WFPlantilla
 
                                 Dim camposinDatos As String = nbColDatosSalida.Replace("DATOS", String.Empty)
 
-                                Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString.ToString())
+                                Using conn1 As New SqlConnection(cCom.BaseDatos.ConnectionString)
                                     Dim cmd1 As New SqlCommand("UPDATE " & IdentificadorSeguro(nbTablaSalida) & " SET " & IdentificadorSeguro(camposinDatos) & " = @documento ," & IdentificadorSeguro(nbColDatosSalida) & " = @documentodatos where id = @iddoc", conn1)
                                     With cmd1
 
