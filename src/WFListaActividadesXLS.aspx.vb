@@ -17,7 +17,7 @@ Public Class WFListaActividadesXLS
     Protected pFiltroFecha As String = ""
     Protected pFiltroFechaModo As String = ""
 
-    Protected pModofuncionamiento As cAuxListaActividades.eModoFuncionamiento = 0
+    Protected pModofuncionamiento As cAuxListaActividades.eModoFuncionamiento = cAuxListaActividades.eModoFuncionamiento.ListaActividadesModoNormal
 
     Protected pIdentif As String = ""
     Protected pTipoProceso As String = ""

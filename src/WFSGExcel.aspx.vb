@@ -100,11 +100,8 @@ Partial Class WFSGExcel
         If TypeOf (O) Is UInt64 Then Return True
         If TypeOf (O) Is UInt16 Then Return True
         If TypeOf (O) Is UInt32 Then Return True
-        If TypeOf (O) Is ULong Then Return True
-        If TypeOf (O) Is UInt32 Then Return True
         If TypeOf (O) Is Decimal Then Return True
         If TypeOf (O) Is Int16 Then Return True
-        If TypeOf (O) Is UInt16 Then Return True
         If TypeOf (O) Is Single Then Return True
         Return False
     End Function
